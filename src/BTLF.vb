@@ -861,17 +861,18 @@ Public Class BTLF
             Exit Function
         End If
 
-        ' SelectTag(5) logs in with Hitag2Password, so this value is the one sent in the "kap"
-        ' command.
-        Hitag2Password = NewPassword
+        ' SelectTag(5) logs in with Hitag2Password, so the old password is the one sent in the
+        ' "kap" command.
+        Hitag2Password = OldPassword
         ChangeHitag2Password = SelectTag(5)
 
         ' A select reply containing "-" is returned as it stands. Otherwise the new password is
-        ' written to block 1.
+        ' written to block 1, and later selects log in with it.
         If ChangeHitag2Password Like "*-*" Then
             Exit Function
         Else
             ChangeHitag2Password = WriteTagData(5, "1", NewPassword)
+            Hitag2Password = NewPassword
             Exit Function
         End If
 
@@ -1099,6 +1100,11 @@ Public Class BTLF
     Public Sub New()
         MyBase.New()
         Init()
+    End Sub
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then DeInit()
+        MyBase.Dispose(disposing)
     End Sub
 
 End Class
