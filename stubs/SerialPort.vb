@@ -8,6 +8,8 @@ Namespace Global.System.IO.Ports
         Private fOpen As Boolean
         Private fRts As Boolean
         Private Received As String = ""
+        Private ReceivedLock As New Object
+        Private Shared ReadOnly LineEnds() As Char = {ChrW(13), ChrW(10)}
         Private Written As String = ""
         Private TagType As Integer
         Private TitanPassword As String
@@ -80,7 +82,7 @@ Namespace Global.System.IO.Ports
         End Sub
 
         Public Function ReadExisting() As String
-            SyncLock Blocks
+            SyncLock ReceivedLock
                 ReadExisting = Received
                 Received = ""
             End SyncLock
@@ -93,7 +95,7 @@ Namespace Global.System.IO.Ports
         Public Sub WriteLine(ByVal Text As String)
             If Not fOpen Then Throw New InvalidOperationException("The port is closed.")
             Written &= Text & vbLf
-            Dim EndOfLine As Integer = Written.IndexOfAny(New Char() {ChrW(13), ChrW(10)})
+            Dim EndOfLine As Integer = Written.IndexOfAny(LineEnds)
             While EndOfLine >= 0
                 Dim Line As String = Written.Substring(0, EndOfLine)
                 Written = Written.Substring(EndOfLine + 1)
@@ -101,7 +103,7 @@ Namespace Global.System.IO.Ports
                     Dim Answer As String = Reply(Line.Substring(1))
                     If Answer IsNot Nothing Then Later(Sub() Receive(Answer & vbCr))
                 End If
-                EndOfLine = Written.IndexOfAny(New Char() {ChrW(13), ChrW(10)})
+                EndOfLine = Written.IndexOfAny(LineEnds)
             End While
         End Sub
 
@@ -170,7 +172,7 @@ Namespace Global.System.IO.Ports
         End Function
 
         Private Sub Receive(ByVal Answer As String)
-            SyncLock Blocks
+            SyncLock ReceivedLock
                 Received &= Answer
             End SyncLock
             RaiseEvent DataReceived(Me, New SerialDataReceivedEventArgs())
