@@ -6,6 +6,8 @@ Public Class BTLF
     Dim TLMCommand As Integer
     Dim TagString As String
     Dim scanline As String
+    Dim recbuffer As String = ""
+    Dim recbufferlock As New Object
     Dim fActive As Boolean
     Dim fComport As Integer
     Dim fTagType As Integer
@@ -443,9 +445,12 @@ Public Class BTLF
         TagString = ""
 
         scanline = ""
+        SyncLock recbufferlock
+            recbuffer = ""
+        End SyncLock
         ' WriteLine adds SerialPort.NewLine after the vbCr, so the reader receives "@", the
-        ' command, CR and then the newline. scanline is cleared first so the reply is not appended
-        ' to an earlier line.
+        ' command, CR and then the newline. The receive buffer is cleared first so the reply is not
+        ' appended to an earlier line.
         SerialPort1.WriteLine("@" & RData & vbCr)
 
         DelayTimer.Enabled = True
@@ -796,14 +801,15 @@ Public Class BTLF
                 TagString = ""
                 TLMCommand = 99
                 scanline = ""
-                ' The login reply must contain "+". Characters 2 to 9 and 10 to 17 are kept as the
-                ' two UIDs that the "kr 0 " reply is matched against under command 5.
+                ' The login reply must contain "+". Characters 2 to 9 and 10 to 17 (fewer or none on
+                ' a shorter reply) are kept as the two UIDs that the "kr 0 " reply is matched
+                ' against under command 5.
                 If SendTagString("kap 0x" & Hitag2Password & " 0") = True Then
                     TagString = scanline
                     If (TagString <> "") And (TagString Like "*+*") Then
                         If TagString.Length >= 10 Then
                             Hitag2UID = TagString.Substring(2, 8)
-                            Hitag2UID1 = TagString.Substring(10, 8)
+                            Hitag2UID1 = Mid(TagString, 11, 8)
                         End If
                         TLMCommand = 5
                         If SendTagString("kr 0 ") = True Then
@@ -968,18 +974,22 @@ Public Class BTLF
     End Function
 
     ''' <summary>
-    ''' Runs on a thread-pool thread and gathers chunks until a CR appears after the first
-    ''' character. CRs are removed and the line is trimmed before Invoke hands it to the UI thread.
-    ''' Invoke waits until that thread has handled the line.
+    ''' Runs on a thread-pool thread and gathers chunks in recbuffer until a CR appears after the
+    ''' first character. The buffer is then emptied into scanline, with CRs removed and trimmed,
+    ''' and Invoke hands the line to the UI thread. Invoke waits until that thread has handled it.
     ''' </summary>
     Private Sub SerialPort1_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles SerialPort1.DataReceived
-        scanline = scanline & SerialPort1.ReadExisting
-        If scanline.IndexOf(Chr(13)) > 0 Then
-            scanline = scanline.Replace(Chr(13), "")
-            scanline = Trim(scanline)
-            If scanline.Length > 0 Then
-                Me.Invoke(MyDataReceived)
+        Dim line As String = ""
+        SyncLock recbufferlock
+            recbuffer = recbuffer & SerialPort1.ReadExisting
+            If recbuffer.IndexOf(Chr(13)) > 0 Then
+                line = Trim(recbuffer.Replace(Chr(13), ""))
+                recbuffer = ""
             End If
+        End SyncLock
+        If line.Length > 0 Then
+            scanline = line
+            Me.Invoke(MyDataReceived)
         End If
     End Sub
 
@@ -1013,12 +1023,13 @@ Public Class BTLF
     End Sub
 
     ''' <summary>
-    ''' Raises ReadyToShutDown only when ShutDownActive is set and CTS is still low at the tick.
+    ''' Raises ReadyToShutDown only when ShutDownActive is set and CTS is still low at the tick, on
+    ''' a port still open.
     ''' </summary>
     Private Sub ShutTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles ShutTimer.Tick
         ShutTimer.Enabled = False
         If fShutDownActive = True Then
-            If SerialPort1.CtsHolding = False Then
+            If SerialPort1.IsOpen AndAlso SerialPort1.CtsHolding = False Then
                 RaiseEvent ReadyToShutDown(Me, True)
             End If
         End If

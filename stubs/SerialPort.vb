@@ -35,9 +35,11 @@ Namespace Global.System.IO.Ports
             End Get
         End Property
 
+        ' Like the framework's, it throws on a closed port.
         Public ReadOnly Property CtsHolding As Boolean
             Get
-                Return fOpen AndAlso fRts
+                If Not fOpen Then Throw New InvalidOperationException("The port is closed.")
+                Return fRts
             End Get
         End Property
 
@@ -52,7 +54,7 @@ Namespace Global.System.IO.Ports
                 Return fRts
             End Get
             Set(ByVal Value As Boolean)
-                Dim Cts As Boolean = CtsHolding
+                Dim Cts As Boolean = fOpen AndAlso fRts
                 fRts = Value
                 CheckCts(Cts)
             End Set
@@ -60,7 +62,6 @@ Namespace Global.System.IO.Ports
 
         Public Sub Open()
             If fOpen Then Throw New InvalidOperationException("The port is already open.")
-            Dim Cts As Boolean = CtsHolding
             fOpen = True
             TagType = -1
             TitanPassword = "00000000"
@@ -74,7 +75,7 @@ Namespace Global.System.IO.Ports
                 If Setting.Length >= 3 Then Crcs(UidBlock) = Setting(2).ToUpperInvariant()
                 If TagType = 5 Then Blocks(1) = "4D494B52"
             End If
-            CheckCts(Cts)
+            CheckCts(False)
         End Sub
 
         Public Sub Close()
@@ -90,21 +91,23 @@ Namespace Global.System.IO.Ports
 
         ''' <summary>
         ''' Takes every whole line written so far. Each "@" command gets its answer line, ended by
-        ''' CR, a few ms later on another thread, while the reader is powered.
+        ''' CR, a few ms later on another thread, one after another, while the reader is powered.
         ''' </summary>
         Public Sub WriteLine(ByVal Text As String)
             If Not fOpen Then Throw New InvalidOperationException("The port is closed.")
             Written &= Text & vbLf
+            Dim Answers As New Collections.Generic.List(Of String)
             Dim EndOfLine As Integer = Written.IndexOfAny(LineEnds)
             While EndOfLine >= 0
                 Dim Line As String = Written.Substring(0, EndOfLine)
                 Written = Written.Substring(EndOfLine + 1)
                 If Line.StartsWith("@") AndAlso CtsHolding Then
                     Dim Answer As String = Reply(Line.Substring(1))
-                    If Answer IsNot Nothing Then Later(Sub() Receive(Answer & vbCr))
+                    If Answer IsNot Nothing Then Answers.Add(Answer & vbCr)
                 End If
                 EndOfLine = Written.IndexOfAny(LineEnds)
             End While
+            If Answers.Count > 0 Then Later(Sub() Answers.ForEach(AddressOf Receive))
         End Sub
 
         Private Function Reply(ByVal Command As String) As String
@@ -147,7 +150,7 @@ Namespace Global.System.IO.Ports
                     Return "+ r " & Read(Block) & " " & If(Crcs.ContainsKey(Block), Crcs(Block), "0000")
                 Case "kap"
                     If Args(0) <> Read(1) Then Return "- 1"
-                    Return "+ " & Read(0) & "00000000"
+                    Return "+ " & Read(0)
                 Case "tl"
                     Return If(Args(0) = TitanPassword, "+", "- 1")
                 Case "ts"
@@ -179,7 +182,7 @@ Namespace Global.System.IO.Ports
         End Sub
 
         Private Sub CheckCts(ByVal Before As Boolean)
-            If CtsHolding <> Before Then Later(Sub() RaiseEvent PinChanged(Me, New SerialPinChangedEventArgs(SerialPinChange.CtsChanged)))
+            If (fOpen AndAlso fRts) <> Before Then Later(Sub() RaiseEvent PinChanged(Me, New SerialPinChangedEventArgs(SerialPinChange.CtsChanged)))
         End Sub
 
         ' Raises an event as a real port does: on a thread-pool thread, a few ms on, and only while open.

@@ -118,6 +118,11 @@ Public Class BTLFTests
         AddHandler Open("").TLMData, Sub(Sender, Direction, Data) Traffic.Add(Direction & Data)
         Assert.Equal("LF reader stand-in V1.0", Reader.SendDataToReader("sv"))
         Assert.Equal({">sv", "<LF reader stand-in V1.0"}, Traffic)
+        ' Two lines answering one send are reported one by one.
+        Traffic.Clear()
+        Reader.SendDataToReader("sv" & vbCr & "@sv")
+        Pump(1000, Function() Traffic.Count > 2)
+        Assert.Equal({">sv" & vbCr & "@sv", "<LF reader stand-in V1.0", "<LF reader stand-in V1.0"}, Traffic)
     End Sub
 
     <Fact>
@@ -150,6 +155,14 @@ Public Class BTLFTests
         Pump(100)
         Reader.RTS = False
         Pump(5000, Function() Downs.Count > 0)
+        Assert.Equal({True}, Downs)
+        ' Closing the port while the shutdown delay runs raises nothing.
+        Reader.RTS = True
+        Pump(100)
+        Reader.RTS = False
+        Pump(100)
+        Reader.Active = False
+        Pump(3500)
         Assert.Equal({True}, Downs)
     End Sub
 
