@@ -26,11 +26,11 @@ Public Class BTLF
     Private WithEvents ShutTimer As New System.Windows.Forms.Timer
     Private WithEvents PowerTimer As New System.Windows.Forms.Timer
 
-    Dim MyDataReceived As New DSub1(AddressOf MyDataReceivedAll)
-    Dim MyPinChange As New DSub2(AddressOf Pinchange)
+    Dim MyDataReceived As New DataReceivedDelegate(AddressOf MyDataReceivedAll)
+    Dim MyPinChange As New PinChangeDelegate(AddressOf Pinchange)
 
-    Private Delegate Sub DSub1()
-    Private Delegate Sub DSub2()
+    Private Delegate Sub DataReceivedDelegate()
+    Private Delegate Sub PinChangeDelegate()
     ''' <summary>
     ''' Direction is "&gt;" for sent commands (without the "@" prefix) and "&lt;" for received
     ''' lines.
