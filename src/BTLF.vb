@@ -51,7 +51,7 @@ Public Class BTLF
     Property PowerCheck() As Boolean
         Set(ByVal Value As Boolean)
             fPCheck = Value
-            PT(fPCheck)
+            SetPowerTimer(fPCheck)
         End Set
         Get
             Return fPCheck
@@ -177,9 +177,9 @@ Public Class BTLF
             End If
 
             ' Passes True only when the port is open and PowerCheck is on. In every other case the
-            ' power-off timer is stopped or stays off, since PT(True) does nothing without
-            ' fPCheck.
-            PT(SerialPort1.IsOpen = fPCheck)
+            ' power-off timer is stopped or stays off, since SetPowerTimer(True) does nothing
+            ' without fPCheck.
+            SetPowerTimer(SerialPort1.IsOpen = fPCheck)
             ' CTSInfo is False on a closed port, so closing always reports PortDown True.
             RaiseEvent PortDown(Me, Not CTSInfo)
         End Set
@@ -228,7 +228,7 @@ Public Class BTLF
         RaiseEvent PortDown(Me, Not CTSInfo)
 
         ComRecNeu(scanline)
-        PT(True)
+        SetPowerTimer(True)
     End Sub
 
     Private Sub ComRecNeu(ByVal RecBuff As String)
@@ -439,7 +439,7 @@ Public Class BTLF
         RaiseEvent TLMData(Me, ">", RData)
         ' Stops the power-off timer for the exchange. MyDataReceivedAll re-arms it after each
         ' reply, so the reader stays powered for PowerOnTime ms after the last reply.
-        PT(False)
+        SetPowerTimer(False)
 
         ReaderOnActive(True)
         TagString = ""
@@ -1065,7 +1065,7 @@ Public Class BTLF
     End Sub
 
 
-    Private Sub PT(ByVal active As Boolean)
+    Private Sub SetPowerTimer(ByVal active As Boolean)
         Try
             If active Then
                 If fPCheck Then PowerTimer.Enabled = True
@@ -1092,7 +1092,7 @@ Public Class BTLF
                 RTS = True
                 System.Threading.Thread.Sleep(100)
                 If SerialPort1.IsOpen Then SerialPort1.WriteLine(".")
-                If CTSInfo Then PT(True)
+                If CTSInfo Then SetPowerTimer(True)
             End If
         Else
             RTS = False
@@ -1104,7 +1104,7 @@ Public Class BTLF
     ''' command.
     ''' </summary>
     Private Sub PowerTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles PowerTimer.Tick
-        PT(False)
+        SetPowerTimer(False)
         ReaderOnActive(False)
     End Sub
 
