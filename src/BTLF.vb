@@ -263,15 +263,13 @@ Public Class BTLF
                 End If
             ElseIf TLMCommand = 1 Then  'Hitag
                 If RecBuff Like "*+ *" Then
-                    Dim ComplTagString As String
                     DelayTimer.Enabled = False
                     i = InStr(RecBuff, " ", CompareMethod.Binary) + 1
                     If HitagUID.Length >= 8 Then
                         ' Reverses the byte order of the first 8 hex digits of the UID, e.g.
                         ' "11223344" becomes "44332211". A UID shorter than 8 characters leaves
                         ' TagString empty, so the select times out.
-                        ComplTagString = Mid(HitagUID, 7, 2) & Mid(HitagUID, 5, 2) & Mid(HitagUID, 3, 2) & Mid(HitagUID, 1, 2)
-                        TagString = ComplTagString
+                        TagString = Mid(HitagUID, 7, 2) & Mid(HitagUID, 5, 2) & Mid(HitagUID, 3, 2) & Mid(HitagUID, 1, 2)
                         IsTagSelect = True
                     End If
                 End If
@@ -672,7 +670,7 @@ Public Class BTLF
                     ReadTagData = "- 1"
                 End If
 
-            Case 2 '2: Hitag 1 (Honeywell/Merlin)
+            Case 2 'Hitag 1 (Honeywell/Merlin)
             Case 3 'EM2002 Block
                 TLMCommand = 31
                 If IsTagSelect = True Then
@@ -911,7 +909,6 @@ Public Class BTLF
         Dim AktHex As String
         Dim i As Integer
         Dim w As Integer
-        Dim Temp As String
         Dim HexString As String
         ASCIIToHex = ""
         For i = 1 To Len(Input)
@@ -921,8 +918,7 @@ Public Class BTLF
             AktHex = Hex(w)
             HexString = HexString + AktHex
         Next i
-        Temp = Trim(HexString)
-        ASCIIToHex = Temp
+        ASCIIToHex = Trim(HexString)
     End Function
 
     Function HexToASCII(ByVal Input As String) As String
